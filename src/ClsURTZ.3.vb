@@ -9,7 +9,7 @@ Partial Public Class ClsURTZ
 
     '　WINDOWS日付、時刻 
 
-    Public Function fncCheak(ByVal decReturn As Decimal) As Boolean
+    Public Function fncCheak(ByRef decReturn As Decimal) As Boolean
 
         'データ数を返す
         Dim blnReturn As Boolean
@@ -338,7 +338,7 @@ Partial Public Class ClsURTZ
                     ' With four entries where the second has a nonzero DecDATA12, the written
                     ' lines get GYO 1, 2 and 3.
                     mintLast_GYO = mintLast_GYO + 1
-                    Call subMakeSQL_Insert_T(mintLast_GYO)
+                    Call subMakeSQL_Insert_T(j, mintLast_GYO)
                     If FncSQL_Write_Exec() = True Then
                         mintIns_Co = mintIns_Co + 1
                     Else
@@ -408,7 +408,7 @@ Partial Public Class ClsURTZ
                             ' maximum of 5 gives 6 and 7 to two added lines.
                             mintLast_GYO = mintLast_GYO + 1
                             '末尾追加
-                            Call subMakeSQL_Insert_T(mintLast_GYO)
+                            Call subMakeSQL_Insert_T(j, mintLast_GYO)
                             mintIns_Co = mintIns_Co + 1
                             intCase = 1
                         Else

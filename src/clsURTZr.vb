@@ -180,7 +180,7 @@ Partial Public Class ClsURTZ
 
     '売上一括入力にて売上データの挿入のＳＱＬ作成（４月１６日）
 
-    Public Sub subMakeSQL_Insert_T(ByVal intLine As Integer)
+    Public Sub subMakeSQL_Insert_T(ByVal intLine As Integer, Optional ByVal intGYO As Integer = 0)
 
         Dim RtnStatus As Boolean
         ' This only builds the INSERT in mstrSQL and does not run it. The caller must execute
@@ -242,9 +242,13 @@ Partial Public Class ClsURTZ
         mstrSQL = mstrSQL & " , " & mudtKey.lngCCD
         mstrSQL = mstrSQL & " , " & mudtKey.intDDATE
         mstrSQL = mstrSQL & " , " & mudtKey.intDENP
-        ' GYO is written from intLine, not from mudtT(intLine).intGYO, so rows are renumbered by
-        ' their array position. TANTO is likewise written from mlngTANTO rather than from the row.
-        mstrSQL = mstrSQL & " , " & intLine
+        ' GYO is written from intGYO when it is given, otherwise from intLine, not from
+        ' mudtT(intLine).intGYO, so rows are renumbered by their array position. TANTO is likewise
+        ' written from mlngTANTO rather than from the row.
+        If intGYO = 0 Then
+            intGYO = intLine
+        End If
+        mstrSQL = mstrSQL & " , " & intGYO
         mstrSQL = mstrSQL & " , " & mlngTANTO
         mstrSQL = mstrSQL & " , " & mudtT(intLine).intKYKSO
         mstrSQL = mstrSQL & " , " & mudtT(intLine).intUTIME
