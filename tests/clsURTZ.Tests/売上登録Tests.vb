@@ -194,8 +194,14 @@ Public Class 売上登録の決まりTests
         obj.mblnKmfUpdate禁止 = True
         sub伝票(obj, 1000, fnc明細(4901, 10))
         obj.mudtT(1).intDKUBN = 28
+        obj.mudtT(1).DecDATA6 = 55
         Assert.True(obj.FncURTZ_Insert_Syori())
         Assert.Equal(1100D, fnc数("SELECT URIKAKE FROM KMF WHERE CD = 500"))
+
+        obj.mblnKmfUpdate禁止 = False
+        Assert.True(obj.FncURTZ_Insert_Syori())
+        Assert.Equal(2100D, fnc数("SELECT URIKAKE FROM KMF WHERE CD = 500"))
+        Assert.Equal(55D, fnc数("SELECT KMKCD FROM KMF WHERE CD = 500"))
     End Sub
 
     <Fact>
