@@ -424,13 +424,14 @@ Partial Public Class ClsURTZ
 
     ''' <summary>
     ''' Reverses stock with mode 3 for the rows SubBara_Data_Get captured. It does nothing unless
-    ''' mintZaikoUp is 1.
+    ''' mintZaikoUp is 1. The rows were read as stored, already signed, so they go back unsigned.
     ''' </summary>
     Private Function FncMakeSQL_Delete_Bara() As Boolean
         Dim blnRtn As Boolean = True
         Dim i As Integer
 
         If mintZaikoUp = 1 Then
+            mintSign = 1
             For i = 1 To mintMBD_udt_Max
                 blnRtn = Fnc商品マスター在庫処理(mudtMBD(i), 3)
                 If blnRtn = False Then
@@ -444,7 +445,7 @@ Partial Public Class ClsURTZ
 
     ''' <summary>
     ''' Must run before the rows are deleted, because it reads the MKUBN 2 rows that are about to
-    ''' go. Values are kept in the _Old fields.
+    ''' go. Values are kept in the _Old fields as stored, already signed.
     ''' </summary>
     Private Sub SubBara_Data_Get()
 
@@ -830,12 +831,12 @@ Partial Public Class ClsURTZ
     End Function
 
     Public Function FncURTZ_DATA_Get() As Boolean
-        Call subSign_Check()
-
         ' mintMax holds the count of the last read, so it is copied right after each read, before
         ' the next one overwrites it.
         If FncURTZT_Data_Get() = True Then
             mintT_Raed_Max = mintMax
+            ' The total rows leave mintSign as the last one set it; the lines take the slip's sign.
+            Call subSign_Check()
             If FncURTZM_Data_Get() = True Then
                 mintM_Raed_Max = mintMax
                 Return True

@@ -171,6 +171,45 @@ Public Class 売上登録の決まりTests
     End Sub
 
     <Fact>
+    Public Sub 返品_掛取消の合計行があっても明細は伝票の符号で読みバラの在庫をそのまま戻す()
+        sub初期化(C_在庫更新, "INSERT INTO KMF (KAISYA, CD, URIKAKE) VALUES (1, 700, 0)")
+        Dim subバラ = Sub(o As clsURTZ.ClsURTZ)
+                         ReDim o.mudtMB(1)
+                         o.mudtMB(1) = fnc明細(29, 2)
+                         o.mudtMB(1).intLine = 1
+                         o.mudtMB(1).intBGYO = 1
+                         o.mintMB_udt_Max = 1
+                     End Sub
+        Dim obj = fnc売上(2, 700)
+        sub伝票(obj, 300, fnc明細(4500000000017, 3))
+        ReDim Preserve obj.mudtT(2)
+        obj.mudtT(2).intDKUBN = 28
+        obj.mudtT(2).DecDATA1 = 300
+        obj.mintT_udt_Max = 2
+        subバラ(obj)
+        Assert.True(obj.FncURTZ_Insert_Syori())
+        Assert.Equal(2D, fnc数("SELECT ZKOSU FROM ZAIKOM WHERE CD = 29"))
+
+        obj = fnc売上(2, 700)
+        Assert.True(obj.FncURTZ_DATA_Get())
+        Assert.Equal(3D, obj.mudtM(1).decKOSU)
+        sub元の値(obj)
+        subバラ(obj)
+        Assert.True(obj.FncURTZ_Update_Syori())
+        Assert.Equal(-3D, fnc数("SELECT KOSU FROM URTZM WHERE GYO = 1 AND MKUBN = 0"))
+        Assert.Equal(2D, fnc数("SELECT ZKOSU FROM ZAIKOM WHERE CD = 29"))
+
+        ' 履歴を書かない削除では、最後の合計行が符号を 1 に戻さない。
+        obj = fnc売上(2, 700)
+        obj.mobjcommDB.Xml初期設定.Xml履歴実行 = False
+        Assert.True(obj.FncURTZ_DATA_Get())
+        sub元の値(obj)
+        Assert.True(obj.FncURTZ_Delete_Syori())
+        Assert.Equal(0D, fnc数("SELECT ZKOSU FROM ZAIKOM WHERE CD = 29"))
+        Assert.Equal(0D, fnc数("SELECT ZKOSU FROM ZAIKOM WHERE CD = 4500000000017"))
+    End Sub
+
+    <Fact>
     Public Sub 区分91から94_削除済みで書く()
         sub初期化()
         Dim obj = fnc売上(91)
