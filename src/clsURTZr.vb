@@ -111,22 +111,28 @@ Partial Public Class ClsURTZ
                         mintSign = 1
                     End If
 
-                    ' Every amount is multiplied by mintSign on read, and the insert multiplies by
-                    ' the same sign again. When the sign is 1 or -1, the second multiply restores
-                    ' the stored sign (for example 500 * -1 * -1 = 500).
+                    ' The amounts the insert signs are multiplied by mintSign on read, and the
+                    ' insert multiplies by the same sign again. When the sign is 1 or -1, the second
+                    ' multiply restores the stored sign (for example 500 * -1 * -1 = 500). The
+                    ' amounts the insert writes unsigned (DATA12 and DATA13, and for DKUBN other
+                    ' than 0 all but DATA1, DATA2 and DATA5) are read as stored.
+                    Dim intSign_Sub As Integer = mintSign
+                    If .intDKUBN <> 0 Then
+                        intSign_Sub = 1
+                    End If
                     .DecDATA1 = CDec(mdrdMate.Item("DATA1")) * mintSign
                     .DecDATA2 = CDec(mdrdMate.Item("DATA2")) * mintSign
-                    .DecDATA3 = CDec(mdrdMate.Item("DATA3")) * mintSign
-                    .DecDATA4 = CDec(mdrdMate.Item("DATA4")) * mintSign
+                    .DecDATA3 = CDec(mdrdMate.Item("DATA3")) * intSign_Sub
+                    .DecDATA4 = CDec(mdrdMate.Item("DATA4")) * intSign_Sub
                     .DecDATA5 = CDec(mdrdMate.Item("DATA5")) * mintSign
-                    .DecDATA6 = CDec(mdrdMate.Item("DATA6")) * mintSign
-                    .DecDATA7 = CDec(mdrdMate.Item("DATA7")) * mintSign
-                    .DecDATA8 = CDec(mdrdMate.Item("DATA8")) * mintSign
-                    .DecDATA9 = CDec(mdrdMate.Item("DATA9")) * mintSign
-                    .DecDATA10 = CDec(mdrdMate.Item("DATA10")) * mintSign
-                    .DecDATA11 = CDec(mdrdMate.Item("DATA11")) * mintSign
-                    .DecDATA12 = CDec(mdrdMate.Item("DATA12")) * mintSign
-                    .DecDATA13 = CDec(mdrdMate.Item("DATA13")) * mintSign
+                    .DecDATA6 = CDec(mdrdMate.Item("DATA6")) * intSign_Sub
+                    .DecDATA7 = CDec(mdrdMate.Item("DATA7")) * intSign_Sub
+                    .DecDATA8 = CDec(mdrdMate.Item("DATA8")) * intSign_Sub
+                    .DecDATA9 = CDec(mdrdMate.Item("DATA9")) * intSign_Sub
+                    .DecDATA10 = CDec(mdrdMate.Item("DATA10")) * intSign_Sub
+                    .DecDATA11 = CDec(mdrdMate.Item("DATA11")) * intSign_Sub
+                    .DecDATA12 = CDec(mdrdMate.Item("DATA12"))
+                    .DecDATA13 = CDec(mdrdMate.Item("DATA13"))
 
                     .strMEMO1 = mdrdMate.Item("MEMO1")
                     .strMEMO2 = mdrdMate.Item("MEMO2")

@@ -13,6 +13,7 @@ Public Class 売上照会Tests
         Dim obj = fnc売上(2)
         sub伝票(obj, 300, fnc明細(4901, 3))
         obj.mudtM(1).decNEBK = 20
+        obj.mudtT(1).DecDATA13 = 1
         Assert.True(obj.FncURTZ_Insert_Syori())
         Assert.Equal(-3D, fnc数("SELECT KOSU FROM URTZM"))
         Assert.Equal(20D, fnc数("SELECT NEBK FROM URTZM"))
@@ -22,6 +23,8 @@ Public Class 売上照会Tests
         Assert.True(obj.FncURTZ_DATA_Get())
         Assert.Equal(1, obj.mintT_Raed_Max)
         Assert.Equal(300D, obj.mudtT(1).DecDATA1)
+        ' 印字フラグは符号なしで書かれ、そのまま読む。
+        Assert.Equal(1D, obj.mudtT(1).DecDATA13)
         Assert.Equal(1, obj.mintM_Raed_Max)
         Assert.Equal(3D, obj.mudtM(1).decKOSU)
         Assert.Equal(180D, obj.mudtM(1).decDKEI)
