@@ -365,6 +365,11 @@ Partial Public Class ClsURTZ
                                                 (mintSysTime * intSIGN), _
                                                 intKANJO_KMKCD)
                     End If
+                    ' A failed account update leaves no statement to run, so the caller's write
+                    ' fails and rolls the slip back with it.
+                    If RtnStatus = False Then
+                        mstrSQL = ""
+                    End If
 
                 End If
             End If

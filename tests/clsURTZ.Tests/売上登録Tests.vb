@@ -255,6 +255,17 @@ Public Class 売上登録の決まりTests
             sub実行("ALTER TABLE URPRT_X RENAME TO URPRT")
         End Try
         Assert.Equal(0D, fnc数("SELECT COUNT(*) FROM URTZM") + fnc数("SELECT COUNT(*) FROM URPRM"))
+
+        ' 掛売で顧客マスターの更新が失敗すれば、伝票も書かない。
+        sub実行("ALTER TABLE KMF RENAME TO KMF_X")
+        Try
+            Dim obj = fnc売上(1, 500)
+            sub伝票(obj, 100, fnc明細(4901, 1))
+            Assert.False(obj.FncURTZ_Insert_Syori())
+        Finally
+            sub実行("ALTER TABLE KMF_X RENAME TO KMF")
+        End Try
+        Assert.Equal(0D, fnc数("SELECT COUNT(*) FROM URTZM") + fnc数("SELECT COUNT(*) FROM URTZT"))
     End Sub
 
 End Class
