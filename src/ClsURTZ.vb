@@ -250,7 +250,7 @@ Partial Public Class ClsURTZ
             mdrdMate = mcmdMate.ExecuteReader()
             blnRtn = True
         Catch ex As Exception
-            mobjcommDB.psbログ出力ERR(C_PGMID, mstrSQL)
+            mobjcommDB.psbログ出力ERR(C_PGMID, strSQL)
         Finally
             If mdrdMate IsNot Nothing Then
                 If mdrdMate.IsClosed = False Then
@@ -289,7 +289,7 @@ Partial Public Class ClsURTZ
             blnRtn = mdrdMate.HasRows
 
         Catch ex As Exception
-            mobjcommDB.psbログ出力ERR(C_PGMID, mstrSQL)
+            mobjcommDB.psbログ出力ERR(C_PGMID, strSQL)
         Finally
             If mdrdMate IsNot Nothing Then
                 If mdrdMate.IsClosed = False Then
@@ -325,7 +325,7 @@ Partial Public Class ClsURTZ
 
 
         Catch ex As Exception
-            mobjcommDB.psbログ出力ERR(C_PGMID, mstrSQL)
+            mobjcommDB.psbログ出力ERR(C_PGMID, mcmdMate.CommandText)
             Return False
         Finally
             If mdrdMate IsNot Nothing Then
