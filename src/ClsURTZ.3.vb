@@ -96,12 +96,12 @@ Partial Public Class ClsURTZ
                     mudtKey.intTENPO = CInt(.Item(1))
                     mudtKey.intREGNO = CInt(.Item(2))
                     mudtKey.intKUBN = CInt(.Item(3))
-                    mudtKey.lngKYAKU = CInt(.Item(4))
-                    mudtKey.lngCCD = CInt(.Item(5))
+                    mudtKey.lngKYAKU = CLng(.Item(4))
+                    mudtKey.lngCCD = CLng(.Item(5))
                     mudtKey.intDDATE = CInt(.Item(6))
                     mudtKey.intDENP = CInt(.Item(7))
                     mudtT(0).intGYO = CInt(.Item(8))
-                    mudtT(0).lngTANTO = CInt(.Item(9))
+                    mudtT(0).lngTANTO = CLng(.Item(9))
                     mudtT(0).DecDATA1 = CDec(.Item(10))
                     blnReturn = True
                 Else

@@ -48,10 +48,8 @@ Partial Public Class ClsURTZ
                     mudtKey.intREGNO = .Item("REGNO")
                     mudtKey.intKUBN = .Item("KUBN")
                     mudtKey.intDENP = .Item("DENP")
-                    ' CInt narrows KYAKU and CCD to Integer. A value outside the Integer range
-                    ' throws OverflowException before it reaches the Long fields.
-                    mudtKey.lngKYAKU = CInt(.Item("KYAKU"))
-                    mudtKey.lngCCD = CInt(.Item("CCD"))
+                    mudtKey.lngKYAKU = CLng(.Item("KYAKU"))
+                    mudtKey.lngCCD = CLng(.Item("CCD"))
                     mlngTANTO = .Item("TANTO")
 
                     Fnc売上_Data_GET_1 = True
