@@ -46,7 +46,9 @@ Partial Public Class ClsURTZ
             decReturn = -1
             blnReturn = False
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
 
         Return blnReturn
 
@@ -113,7 +115,9 @@ Partial Public Class ClsURTZ
         Else
             blnReturn = False
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
 
         Return blnReturn
 
@@ -576,7 +580,9 @@ Partial Public Class ClsURTZ
 
             blnReturn = False
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
 
         Return blnReturn
 

@@ -505,7 +505,9 @@ Partial Public Class ClsURTZ
             End While
 
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Sub
 
     ''' <summary>
@@ -604,7 +606,9 @@ Partial Public Class ClsURTZ
             FncURTZ_Check = -1               'ＤＢエラー
         End If
 
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Function
     ''' <summary>
     ''' Same as FncURTZ_Check, except KYAKU is never used as a filter.
@@ -656,7 +660,9 @@ Partial Public Class ClsURTZ
             FncURTZ_CheckPos = -1               'ＤＢエラー
         End If
 
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Function
 
     Public Function FncURTZT_Dkubn_Check(ByVal intDKUBN As Integer) As Integer
@@ -706,7 +712,9 @@ Partial Public Class ClsURTZ
             FncURTZT_Dkubn_Check = -1               'ＤＢエラー
         End If
 
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Function
 
     '一覧の削除ボタンから

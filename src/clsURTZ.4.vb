@@ -435,7 +435,9 @@ Partial Public Class ClsURTZ
         Else
             FncURTZM_Data_Get = False
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Function
     ''' <summary>
     ''' Finds the highest main-line number of this exact slip. Every key field is compared,
@@ -476,7 +478,9 @@ Partial Public Class ClsURTZ
         Else
             FncURTZMLast_Gyo_Get = False
         End If
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
     End Function
     ''' <summary>
     ''' Clears the slip's child rows before the lines are written again.

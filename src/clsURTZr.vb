@@ -149,7 +149,9 @@ Partial Public Class ClsURTZ
 
         End If
 
-        mdrdMate.Close()
+        If mdrdMate IsNot Nothing Then
+            mdrdMate.Close()
+        End If
 
         Return RtnValue
 
