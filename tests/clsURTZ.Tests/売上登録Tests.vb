@@ -245,27 +245,19 @@ Public Class 売上登録の決まりTests
 
     <Fact>
     Public Sub 失敗_文がひとつ失敗すれば伝票を戻す()
-        sub初期化()
-        sub実行("ALTER TABLE URPRT RENAME TO URPRT_X")
-        Try
-            Dim obj = fnc売上()
-            sub伝票(obj, 100, fnc明細(4901, 1))
-            Assert.False(obj.FncURTZ_Insert_Syori())
-        Finally
-            sub実行("ALTER TABLE URPRT_X RENAME TO URPRT")
-        End Try
-        Assert.Equal(0D, fnc数("SELECT COUNT(*) FROM URTZM") + fnc数("SELECT COUNT(*) FROM URPRM"))
-
-        ' 掛売で顧客マスターの更新が失敗すれば、伝票も書かない。
-        sub実行("ALTER TABLE KMF RENAME TO KMF_X")
-        Try
-            Dim obj = fnc売上(1, 500)
-            sub伝票(obj, 100, fnc明細(4901, 1))
-            Assert.False(obj.FncURTZ_Insert_Syori())
-        Finally
-            sub実行("ALTER TABLE KMF_X RENAME TO KMF")
-        End Try
-        Assert.Equal(0D, fnc数("SELECT COUNT(*) FROM URTZM") + fnc数("SELECT COUNT(*) FROM URTZT"))
+        ' 履歴の書き込みも、掛売の顧客マスターの更新も、失敗すれば伝票を書かない。
+        For Each str表 As String In {"URPRT", "KMF"}
+            sub初期化()
+            sub実行("ALTER TABLE " & str表 & " RENAME TO " & str表 & "_X")
+            Try
+                Dim obj = fnc売上(1, 500)
+                sub伝票(obj, 100, fnc明細(4901, 1))
+                Assert.False(obj.FncURTZ_Insert_Syori())
+            Finally
+                sub実行("ALTER TABLE " & str表 & "_X RENAME TO " & str表)
+            End Try
+            Assert.Equal(0D, fnc数("SELECT COUNT(*) FROM URTZM") + fnc数("SELECT COUNT(*) FROM URTZT") + fnc数("SELECT COUNT(*) FROM URPRM"))
+        Next
     End Sub
 
 End Class
