@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports clsCommDB.clsCommDB
+Imports clsCommDB.mclsCommDB
 
 Imports System.Data.OracleClient
 Imports clsCommDB
