@@ -103,9 +103,8 @@ Partial Public Class ClsURTZ
             mstrSQL = mstrSQL & "  ,SSIZE "                '商品サイズ
             mstrSQL = mstrSQL & "  ,COLOR "                '商品カラー
             ' Each optional column added here needs its value added under the same flag and in the
-            ' same position further down: SENDFLAG pairs with the block at 215, PACKFLAG with 218,
-            ' the six-column block with 221 and BAIHENFLAG with 233. If the two lists get out of
-            ' step, the INSERT fails or fills the wrong columns.
+            ' same position in the value list below. If the two lists get out of step, the INSERT
+            ' fails or fills the wrong columns.
             If mblnSendFlag Then
                 mstrSQL = mstrSQL & " ,SENDFLAG "
             End If
@@ -113,8 +112,8 @@ Partial Public Class ClsURTZ
                 mstrSQL = mstrSQL & " ,PACKFLAG "
             End If
             If mblnLidea Then
-                ' These six columns must stay in the same order as the values at 222 and 225:
-                ' PROMOTE, RMOM, STORECD_MAIN, then CHARGECB, DATEPAIED, APPLYPOINT.
+                ' These six columns must stay in the same order as their values below: PROMOTE,
+                ' RMOM, STORECD_MAIN, then CHARGECB, DATEPAIED, APPLYPOINT.
                 mstrSQL &= ",PROMOTE,RMOM,STORECD_MAIN"
                 mstrSQL &= ",CHARGECB,DATEPAIED,APPLYPOINT"
             End If
@@ -195,8 +194,8 @@ Partial Public Class ClsURTZ
             mstrSQL = mstrSQL & " , " & .intCOLONO
             mstrSQL = mstrSQL & " , " & .intSIZENO
             mstrSQL = mstrSQL & " , " & .intKISETU
-            ' SSIZE receives the size name and COLOR the colour name, matching the column order at
-            ' 134.
+            ' SSIZE receives the size name and COLOR the colour name, matching the column order
+            ' above.
             mstrSQL = mstrSQL & " ,'" & Replace(strSIZENAME, "'", "''") & "'"
             mstrSQL = mstrSQL & " ,'" & Replace(strCOLONAME, "'", "''") & "'"
             If mblnSendFlag Then

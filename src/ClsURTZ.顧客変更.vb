@@ -369,10 +369,10 @@ Partial Public Class ClsURTZ
         Dim lngChargeDb As Long
         Dim intDatePaid As Integer
         Dim lngApplyPoint As Long
-        Dim intMENKUBN As Integer    '蒲團割引区分
-        Dim intMEN_KIN As Integer    '蒲団金額
-        Dim strMEN_STATE As String    '蒲団番号
-        Dim intMEN_STATE_CD As Integer   '蒲団ボックス番号
+        Dim intMENKUBN As Integer    '免税区分
+        Dim intMEN_KIN As Integer    '免税金額
+        Dim strMEN_STATE As String    '免税時状態
+        Dim intMEN_STATE_CD As Integer   '免税時状態コード
         Dim intBAIHENFLAG As Integer    '売変理由区分
     End Structure
 
