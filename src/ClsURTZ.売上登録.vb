@@ -29,23 +29,23 @@ Partial Public Class ClsURTZ
             ' slip's unit of work.
             mobjSyohn.mtrnOracle = mtrnOracle
             If FncURTZM_BGyo_Delete() = True Then
-                Dim lngI As Integer
-                For lngI = 1 To mintM_udt_Max
+                Dim i As Integer
+                For i = 1 To mintM_udt_Max
                     Call subSign_Check()
-                    If mudtM(lngI).intchkDelete = 0 Then
+                    If mudtM(i).intchkDelete = 0 Then
 
                         'PACKFLAG=4以外は行カウントアップ
-                        If mudtM(lngI).intPACKFLAG <> 4 Then
+                        If mudtM(i).intPACKFLAG <> 4 Then
                             mintLast_GYO = mintLast_GYO + 1
                         End If
-                        mudtM(lngI).intGYO = mintLast_GYO
+                        mudtM(i).intGYO = mintLast_GYO
                         'REM 20020304
-                        If mudtM(lngI).intPACKFLAG = 0 Then
-                            mudtM(lngI).intBGYO = 0
+                        If mudtM(i).intPACKFLAG = 0 Then
+                            mudtM(i).intBGYO = 0
                         End If
                         'REM 20020403    END-----------
-                        If FncURTZM_Insert_SUB(lngI) = True Then
-                            If Fnc売上明細履歴_Write_Syori(1, 1, lngI) = False Then
+                        If FncURTZM_Insert_SUB(i) = True Then
+                            If Fnc売上明細履歴_Write_Syori(1, 1, i) = False Then
                                 FncURTZ_Insert_Syori_Main = False
                                 Exit For
                             End If
@@ -66,10 +66,10 @@ Partial Public Class ClsURTZ
                     ' blnOnlyT forces it. mintIns_Co is not reset in this method.
                     If mintIns_Co > 0 Or blnOnlyT = True Then
                         If FncURTZT_Delete() = True Then
-                            For lngI = 1 To mintT_udt_Max
-                                Call subMakeSQL_Insert_T(lngI)
+                            For i = 1 To mintT_udt_Max
+                                Call subMakeSQL_Insert_T(i)
                                 If FncSQL_Write_Exec() = True Then
-                                    If Fnc売上合計履歴_Write_Syori(1, lngI) = False Then
+                                    If Fnc売上合計履歴_Write_Syori(1, i) = False Then
                                         FncURTZ_Insert_Syori_Main = False
                                         Exit For
                                     End If
@@ -156,7 +156,7 @@ Partial Public Class ClsURTZ
     ''' </summary>
     Public Function FncURTZ_Insert_Syori_Main_NoCommit() As Boolean
         Dim blnURTZ_Insert_Syori_Main As Boolean
-        Dim lngI As Integer
+        Dim i As Integer
 
         blnURTZ_Insert_Syori_Main = True
         ReDim mintudtGyo(1000)
@@ -168,22 +168,22 @@ Partial Public Class ClsURTZ
         mobjSyohn.mtrnOracle = mtrnOracle
         If FncURTZM_BGyo_Delete() = True Then
 
-            For lngI = 1 To mintM_udt_Max
+            For i = 1 To mintM_udt_Max
                 Call subSign_Check()
-                If mudtM(lngI).intchkDelete = 0 Then
+                If mudtM(i).intchkDelete = 0 Then
 
                     'PACKFLAG=4以外は行カウントアップ
-                    If mudtM(lngI).intPACKFLAG <> 4 Then
+                    If mudtM(i).intPACKFLAG <> 4 Then
                         mintLast_GYO = mintLast_GYO + 1
                     End If
-                    mudtM(lngI).intGYO = mintLast_GYO
+                    mudtM(i).intGYO = mintLast_GYO
                     'REM 20020304
-                    If mudtM(lngI).intPACKFLAG = 0 Then
-                        mudtM(lngI).intBGYO = 0
+                    If mudtM(i).intPACKFLAG = 0 Then
+                        mudtM(i).intBGYO = 0
                     End If
                     'REM 20020403    END-----------
-                    If FncURTZM_Insert_SUB(lngI) = True Then
-                        If Fnc売上明細履歴_Write_Syori(1, 1, lngI) = False Then
+                    If FncURTZM_Insert_SUB(i) = True Then
+                        If Fnc売上明細履歴_Write_Syori(1, 1, i) = False Then
                             blnURTZ_Insert_Syori_Main = False
                             Exit For
                         End If
@@ -201,10 +201,10 @@ Partial Public Class ClsURTZ
             If blnURTZ_Insert_Syori_Main = True Then
                 If mintIns_Co > 0 Then
                     If FncURTZT_Delete() = True Then
-                        For lngI = 1 To mintT_udt_Max
-                            Call subMakeSQL_Insert_T(lngI)
+                        For i = 1 To mintT_udt_Max
+                            Call subMakeSQL_Insert_T(i)
                             If FncSQL_Write_Exec() = True Then
-                                If Fnc売上合計履歴_Write_Syori(1, lngI) = False Then
+                                If Fnc売上合計履歴_Write_Syori(1, i) = False Then
                                     blnURTZ_Insert_Syori_Main = False
                                     Exit For
                                 End If
