@@ -125,7 +125,6 @@ Partial Public Class ClsURTZ
     'URTZT登録
     Public Sub fncINS_Zandaka()
         ' Only builds the INSERT in mstrSQL. FncSQL_Write_Exec must run it inside mtrnOracle.
-        Dim blnReturn As Boolean = True
 
         ' REGNO and KUBN are forced to 0 so the row matches the REGNO and KUBN = 0 filters of
         ' fncCheak and fncFIND. DKUBN 100 and DELDATE 0 below serve the same filters.
@@ -253,7 +252,6 @@ Partial Public Class ClsURTZ
         ' Only builds the UPDATE in mstrSQL. The WHERE uses DENP from mudtKey and GYO from
         ' mudtT(0), so fncFIND must have filled them first. FncSQL_Write_Exec returns True even
         ' when no row matches.
-        Dim blnReturn As Boolean = True
 
         mudtKey.intREGNO = 0
         mudtKey.intKUBN = 0
@@ -294,25 +292,14 @@ Partial Public Class ClsURTZ
     Public Function fncURTZT_Create_Syori(ByVal intMODE As Integer) As Boolean
         ' intMODE 0 inserts a new balance row, and any other value updates the existing one.
         ' Nothing is committed here; the caller owns mtrnOracle.
-        Dim blnReturn As Boolean = False
-        Dim blnAdd As Boolean = False
-        Dim intUKETSGYO As Integer = 0
-        Dim intSakuzyo As Integer = 0
-
-        intUKETSGYO = 1
-
-        '削除の時
-
-        If intMODE = intSakuzyo Then
+        If intMODE = 0 Then
             '売掛残高テーブルに登録
             Call fncINS_Zandaka()
         Else
             '売掛残高テーブル更新
             Call fncUPde_Zandaka()
         End If
-        blnAdd = FncSQL_Write_Exec()
-        blnReturn = blnAdd
-        Return blnReturn
+        Return FncSQL_Write_Exec()
 
 
     End Function
@@ -448,16 +435,13 @@ Partial Public Class ClsURTZ
     End Function
 
     Private Sub sub入金伝票MakeSQL_UpDate(ByVal intLine As Integer)
-        Dim i As Integer
-
-        i = intLine
         mstrSQL = " UPDATE URTZT SET "
-        mstrSQL = mstrSQL & "  TANTO = " & mudtT(i).lngTANTO.ToString
+        mstrSQL = mstrSQL & "  TANTO = " & mudtT(intLine).lngTANTO.ToString
         mstrSQL = mstrSQL & " ,UTIME = " & mintSysTime.ToString
-        mstrSQL = mstrSQL & " ,DKUBN = " & mudtT(i).intDKUBN.ToString
-        mstrSQL = mstrSQL & " ,DATA1 = " & mudtT(i).DecDATA1.ToString
+        mstrSQL = mstrSQL & " ,DKUBN = " & mudtT(intLine).intDKUBN.ToString
+        mstrSQL = mstrSQL & " ,DATA1 = " & mudtT(intLine).DecDATA1.ToString
         ' Single quotes in the memo are doubled so the text stays one SQL literal.
-        mstrSQL = mstrSQL & " ,MEMO1 =  '" & Replace(mudtT(i).strMEMO1, "'", "''") & "'"
+        mstrSQL = mstrSQL & " ,MEMO1 =  '" & Replace(mudtT(intLine).strMEMO1, "'", "''") & "'"
         mstrSQL = mstrSQL & " ,HENDATE    = " & mintSysDate.ToString
         mstrSQL = mstrSQL & " ,KOSDATE    = " & mintSysDate.ToString
         mstrSQL = mstrSQL & " ,KOSTIME    = " & mintSysTime.ToString
@@ -627,7 +611,6 @@ Partial Public Class ClsURTZ
 
     Function FncSQL_Write_Exec() As Boolean
         Dim blnReturn As Boolean
-        Dim lngCount As Integer
         Try
             '戻り値設定
             mcmdMate.Transaction = mtrnOracle
@@ -636,7 +619,7 @@ Partial Public Class ClsURTZ
                 .Connection = mcnnMate
                 .CommandText = mstrSQL
             End With
-            lngCount = mcmdMate.ExecuteNonQuery()
+            mcmdMate.ExecuteNonQuery()
             blnReturn = True
         Catch ex As Exception
             ' Any failed statement rolls back the whole open transaction, which undoes earlier
@@ -664,7 +647,6 @@ Partial Public Class ClsURTZ
             End With
 
             dtrRead = mcmdMate.ExecuteReader()
-            dtbUrtz.Clear()
             dtbUrtz.Load(dtrRead, LoadOption.OverwriteChanges)
             intReturn = dtbUrtz.Rows.Count
         Catch ex As Exception

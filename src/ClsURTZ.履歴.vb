@@ -236,8 +236,6 @@ Partial Public Class ClsURTZ
     Function Fnc売上合計履歴_Write_Syori(ByVal intMODE As Integer, ByVal intLine As Integer) As Boolean
         ' Writes one URPRT history row for mudtT(intLine), setting mintSign from the slip kind
         ' first.
-        Dim i As Integer
-
         ' 戻り値初期化
         Fnc売上合計履歴_Write_Syori = True
 
@@ -249,17 +247,15 @@ Partial Public Class ClsURTZ
             Exit Function
         End If
 
-        i = intLine
-
         ' 計数符号判定
         '（伝票区分＝１～１０は計上金額なので符号－.売上データ補正件数のマイナス件数は処理しない）
-        If mudtT(i).intDKUBN <= 10 Then
+        If mudtT(intLine).intDKUBN <= 10 Then
             subSign_Check()
         Else
             mintSign = 1
         End If
 
-        With mudtT(i)
+        With mudtT(intLine)
             'INSERT用　 SQL 編集
             mstrSQL = ""
             mstrSQL = mstrSQL & " INSERT   INTO  URPRT  ( "
@@ -346,7 +342,7 @@ Partial Public Class ClsURTZ
             '　SQL 実行
             Fnc売上合計履歴_Write_Syori = FncSQL_Write_Exec()
 
-        End With     ' mudtT(i) END
+        End With     ' mudtT(intLine) END
 
     End Function
 
@@ -358,8 +354,6 @@ Partial Public Class ClsURTZ
     '   変更場所 ::  ADD 2015/04/24
     ' -------------------------------------------------------------------------------
     Function Fnc売上_Data_Chk() As Integer
-
-        Dim OracleDr As OracleDataReader
 
         ' Returns -1 when the read fails, 0 when there is no row or the count is NULL, and
         ' otherwise the count.
@@ -391,26 +385,20 @@ Partial Public Class ClsURTZ
 
         If fncSQL_Read_Exec() = True Then
 
-            ' When the read succeeds, the open reader is taken from mdrdMate.
-            OracleDr = mdrdMate
-            If OracleDr.Read Then
+            If mdrdMate.Read Then
 
-                If IsDBNull(OracleDr("COUNT")) Then
+                If IsDBNull(mdrdMate("COUNT")) Then
                     Fnc売上_Data_Chk = 0 '-- 存在しない場合
 
                 Else
                     ' CInt raises OverflowException if the count exceeds 2,147,483,647.
-                    Fnc売上_Data_Chk = CInt(OracleDr("COUNT"))
+                    Fnc売上_Data_Chk = CInt(mdrdMate("COUNT"))
 
                 End If
 
             Else
                 Fnc売上_Data_Chk = 0
             End If
-
-            ' This only drops the local reference. The reader itself is closed below through
-            ' mdrdMate.
-            OracleDr = Nothing
 
         Else
             Fnc売上_Data_Chk = -1

@@ -217,90 +217,87 @@ Partial Public Class ClsURTZ
 
         Dim strCOLONAME As String = ""
         Dim strSIZENAME As String = ""
-        Dim intCnt As Integer
 
         ' intLine must be a valid index into mudtM. Each line is updated by its own call.
-        intCnt = intLine
-        strCOLONAME = Fncバイトカット(mudtM(intCnt).strCOLONAME, 10)    '更新時にはバイトカットした値を格納するよう変更
-        strSIZENAME = Fncバイトカット(mudtM(intCnt).strSIZENAME, 10)    '更新時にはバイトカットした値を格納するよう変更
+        strCOLONAME = Fncバイトカット(mudtM(intLine).strCOLONAME, 10)    '更新時にはバイトカットした値を格納するよう変更
+        strSIZENAME = Fncバイトカット(mudtM(intLine).strSIZENAME, 10)    '更新時にはバイトカットした値を格納するよう変更
 
 
         mblnSendFlag = Fnc送信フラグ_Check()        '処理対象店が送信フラグを持っているかチェック
         mblnPackFlag = FncPACKFLAG_Check()          '処理対象店がPACKFLAGを持っているかチェック
 
-        intCnt = intLine
         mstrSQL = " UPDATE URTZM SET "
-        mstrSQL = mstrSQL & "  MKUBN   = " & mudtM(intCnt).intMKUBN
+        mstrSQL = mstrSQL & "  MKUBN   = " & mudtM(intLine).intMKUBN
         mstrSQL = mstrSQL & " ,CCD     = " & mudtKey.lngCCD
-        mstrSQL = mstrSQL & " ,GYO     = " & mudtM(intCnt).intGYO
-        mstrSQL = mstrSQL & " ,BGYO    = " & mudtM(intCnt).intBGYO
+        mstrSQL = mstrSQL & " ,GYO     = " & mudtM(intLine).intGYO
+        mstrSQL = mstrSQL & " ,BGYO    = " & mudtM(intLine).intBGYO
         mstrSQL = mstrSQL & " ,TANTO   = " & mlngTANTO                  'LNT005
-        mstrSQL = mstrSQL & " ,SIIRE   = " & mudtM(intCnt).intSIIRE     'LNT005
-        mstrSQL = mstrSQL & " ,MAKER   = " & mudtM(intCnt).intMAKER     'LNT005
-        mstrSQL = mstrSQL & " ,BUMON   = " & mudtM(intCnt).intBUMON     'LNT005
-        mstrSQL = mstrSQL & " ,KYKSU   = " & mudtM(intCnt).intKYKSU     'LNT005
-        mstrSQL = mstrSQL & " ,JAN     = " & mudtM(intCnt).lngJAN
-        mstrSQL = mstrSQL & " ,MIX     = " & mudtM(intCnt).intMIX
-        mstrSQL = mstrSQL & " ,ITAK    = " & mudtM(intCnt).intITAK      'LNT005
-        mstrSQL = mstrSQL & " ,TOKUBAI = " & mudtM(intCnt).intTOKUBAI   'LNT005
-        mstrSQL = mstrSQL & " ,TAXKUBN = " & mudtM(intCnt).intTAXKUBN   'LNT005
-        mstrSQL = mstrSQL & " ,KOSU    = " & mudtM(intCnt).decKOSU * mintSign
-        mstrSQL = mstrSQL & " ,DKIN    = " & mudtM(intCnt).decDKIN
-        mstrSQL = mstrSQL & " ,DKINS   = " & mudtM(intCnt).decDKINS     'LNT005
-        mstrSQL = mstrSQL & " ,UKIN    = " & mudtM(intCnt).decUKIN
-        mstrSQL = mstrSQL & " ,UKINS   = " & mudtM(intCnt).decUKINS     'LNT005
-        mstrSQL = mstrSQL & " ,URKIN   = " & mudtM(intCnt).decURKIN
-        mstrSQL = mstrSQL & " ,URKINS  = " & mudtM(intCnt).decURKINS    'LNT005
-        mstrSQL = mstrSQL & " ,DKEI    = " & mudtM(intCnt).decDKEI * mintSign
-        mstrSQL = mstrSQL & " ,DKEIS   = " & mudtM(intCnt).decDKEIS * mintSign      'LNT005
-        mstrSQL = mstrSQL & " ,UKEI    = " & mudtM(intCnt).decUKEI * mintSign
-        mstrSQL = mstrSQL & " ,UKEIS   = " & mudtM(intCnt).decUKEIS * mintSign      'LNT005
-        mstrSQL = mstrSQL & " ,URKEI   = " & mudtM(intCnt).decURKEN * mintSign      'LNT005
-        mstrSQL = mstrSQL & " ,URKEIS  = " & mudtM(intCnt).decURKES * mintSign      'LNT005
-        mstrSQL = mstrSQL & " ,NKUBN   = " & mudtM(intCnt).intNKUBN     'LNT005
-        mstrSQL = mstrSQL & " ,NEBK    = " & mudtM(intCnt).decNEBK * mintSign * -1
-        mstrSQL = mstrSQL & " ,NEBKS   = " & mudtM(intCnt).decNEBKS * mintSign * -1     'LNT005
-        mstrSQL = mstrSQL & " ,SKEIANBN = " & mudtM(intCnt).decSKEIANBN * mintSign * -1     'LNT005
-        mstrSQL = mstrSQL & " ,MIXANBN = " & mudtM(intCnt).decMIXANBN * mintSign * -1
-        mstrSQL = mstrSQL & " ,TAXANBN = " & mudtM(intCnt).decTAXANBN * mintSign * -1   'LNT005
-        mstrSQL = mstrSQL & " ,KYKSO   = " & mudtM(intCnt).intKYKSO     'LNT005
-        mstrSQL = mstrSQL & " ,KYKSO1  = " & mudtM(intCnt).intKYKSO1
-        mstrSQL = mstrSQL & " ,UTIME   = " & mudtM(intCnt).intUTIME     'LNT005
-        mstrSQL = mstrSQL & " ,ZKOSIN  = " & mudtM(intCnt).intZKOSIN    'LNT005
+        mstrSQL = mstrSQL & " ,SIIRE   = " & mudtM(intLine).intSIIRE     'LNT005
+        mstrSQL = mstrSQL & " ,MAKER   = " & mudtM(intLine).intMAKER     'LNT005
+        mstrSQL = mstrSQL & " ,BUMON   = " & mudtM(intLine).intBUMON     'LNT005
+        mstrSQL = mstrSQL & " ,KYKSU   = " & mudtM(intLine).intKYKSU     'LNT005
+        mstrSQL = mstrSQL & " ,JAN     = " & mudtM(intLine).lngJAN
+        mstrSQL = mstrSQL & " ,MIX     = " & mudtM(intLine).intMIX
+        mstrSQL = mstrSQL & " ,ITAK    = " & mudtM(intLine).intITAK      'LNT005
+        mstrSQL = mstrSQL & " ,TOKUBAI = " & mudtM(intLine).intTOKUBAI   'LNT005
+        mstrSQL = mstrSQL & " ,TAXKUBN = " & mudtM(intLine).intTAXKUBN   'LNT005
+        mstrSQL = mstrSQL & " ,KOSU    = " & mudtM(intLine).decKOSU * mintSign
+        mstrSQL = mstrSQL & " ,DKIN    = " & mudtM(intLine).decDKIN
+        mstrSQL = mstrSQL & " ,DKINS   = " & mudtM(intLine).decDKINS     'LNT005
+        mstrSQL = mstrSQL & " ,UKIN    = " & mudtM(intLine).decUKIN
+        mstrSQL = mstrSQL & " ,UKINS   = " & mudtM(intLine).decUKINS     'LNT005
+        mstrSQL = mstrSQL & " ,URKIN   = " & mudtM(intLine).decURKIN
+        mstrSQL = mstrSQL & " ,URKINS  = " & mudtM(intLine).decURKINS    'LNT005
+        mstrSQL = mstrSQL & " ,DKEI    = " & mudtM(intLine).decDKEI * mintSign
+        mstrSQL = mstrSQL & " ,DKEIS   = " & mudtM(intLine).decDKEIS * mintSign      'LNT005
+        mstrSQL = mstrSQL & " ,UKEI    = " & mudtM(intLine).decUKEI * mintSign
+        mstrSQL = mstrSQL & " ,UKEIS   = " & mudtM(intLine).decUKEIS * mintSign      'LNT005
+        mstrSQL = mstrSQL & " ,URKEI   = " & mudtM(intLine).decURKEN * mintSign      'LNT005
+        mstrSQL = mstrSQL & " ,URKEIS  = " & mudtM(intLine).decURKES * mintSign      'LNT005
+        mstrSQL = mstrSQL & " ,NKUBN   = " & mudtM(intLine).intNKUBN     'LNT005
+        mstrSQL = mstrSQL & " ,NEBK    = " & mudtM(intLine).decNEBK * mintSign * -1
+        mstrSQL = mstrSQL & " ,NEBKS   = " & mudtM(intLine).decNEBKS * mintSign * -1     'LNT005
+        mstrSQL = mstrSQL & " ,SKEIANBN = " & mudtM(intLine).decSKEIANBN * mintSign * -1     'LNT005
+        mstrSQL = mstrSQL & " ,MIXANBN = " & mudtM(intLine).decMIXANBN * mintSign * -1
+        mstrSQL = mstrSQL & " ,TAXANBN = " & mudtM(intLine).decTAXANBN * mintSign * -1   'LNT005
+        mstrSQL = mstrSQL & " ,KYKSO   = " & mudtM(intLine).intKYKSO     'LNT005
+        mstrSQL = mstrSQL & " ,KYKSO1  = " & mudtM(intLine).intKYKSO1
+        mstrSQL = mstrSQL & " ,UTIME   = " & mudtM(intLine).intUTIME     'LNT005
+        mstrSQL = mstrSQL & " ,ZKOSIN  = " & mudtM(intLine).intZKOSIN    'LNT005
         ' SETDATE and DELDATE are not in the SET list, so the original creation date stays.
         ' HENDATE, which an insert writes as 0, is set to today.
         mstrSQL = mstrSQL & " ,HENDATE    = " & mintSysDate
         mstrSQL = mstrSQL & " ,KOSDATE    = " & mintSysDate
         mstrSQL = mstrSQL & " ,KOSTIME    = " & mintSysTime
         mstrSQL = mstrSQL & " ,PGMID      = '" & Replace(mstrPGMID, "'", "''") & "'"
-        mstrSQL = mstrSQL & " ,HINBAN     = '" & Replace(mudtM(intCnt).strHINBAN, "'", "''") & "'"
-        mstrSQL = mstrSQL & " ,COLONO     = " & mudtM(intCnt).intCOLONO
-        mstrSQL = mstrSQL & " ,SIZENO     = " & mudtM(intCnt).intSIZENO
-        mstrSQL = mstrSQL & " ,KISETU     = " & mudtM(intCnt).intKISETU
+        mstrSQL = mstrSQL & " ,HINBAN     = '" & Replace(mudtM(intLine).strHINBAN, "'", "''") & "'"
+        mstrSQL = mstrSQL & " ,COLONO     = " & mudtM(intLine).intCOLONO
+        mstrSQL = mstrSQL & " ,SIZENO     = " & mudtM(intLine).intSIZENO
+        mstrSQL = mstrSQL & " ,KISETU     = " & mudtM(intLine).intKISETU
         mstrSQL = mstrSQL & " ,SSIZE    = '" & Replace(strSIZENAME, "'", "''") & "'"
         mstrSQL = mstrSQL & " ,COLOR    = '" & Replace(strCOLONAME, "'", "''") & "'"
         If mblnSendFlag = True Then
-            mstrSQL = mstrSQL & " ,SENDFLAG     = " & mudtM(intCnt).intSENDFLAG
+            mstrSQL = mstrSQL & " ,SENDFLAG     = " & mudtM(intLine).intSENDFLAG
         End If
         If mblnPackFlag = True Then
-            mstrSQL = mstrSQL & " ,PACKFLAG     = " & mudtM(intCnt).intPACKFLAG
+            mstrSQL = mstrSQL & " ,PACKFLAG     = " & mudtM(intLine).intPACKFLAG
         End If
         If mblnLidea = True Then
             mstrSQL &= String.Format(",PROMOTE={0},RMOM={1},STORECD_MAIN={2}", _
-                              mudtM(intCnt).intPromote, _
-                              mudtM(intCnt).intRmOm, _
-                              mudtM(intCnt).intStoreCdMain)
+                              mudtM(intLine).intPromote, _
+                              mudtM(intLine).intRmOm, _
+                              mudtM(intLine).intStoreCdMain)
             mstrSQL &= String.Format(",CHARGECB={0},DATEPAIED={1},APPLYPOINT={2}", _
-                              mudtM(intCnt).lngChargeDb, _
-                              mudtM(intCnt).intDatePaid, _
-                              mudtM(intCnt).lngApplyPoint)
+                              mudtM(intLine).lngChargeDb, _
+                              mudtM(intLine).intDatePaid, _
+                              mudtM(intLine).lngApplyPoint)
         End If
-        mstrSQL = mstrSQL & " ,MENKUBN = " & mudtM(intCnt).intMENKUBN
-        mstrSQL = mstrSQL & " ,MEN_KIN  = " & mudtM(intCnt).intMEN_KIN
-        mstrSQL = mstrSQL & " ,MEN_STATE = '" & Replace(mudtM(intCnt).strMEN_STATE, "'", "''") & "'"
-        mstrSQL = mstrSQL & " ,MEN_STATE_CD  = " & mudtM(intCnt).intMEN_STATE_CD
+        mstrSQL = mstrSQL & " ,MENKUBN = " & mudtM(intLine).intMENKUBN
+        mstrSQL = mstrSQL & " ,MEN_KIN  = " & mudtM(intLine).intMEN_KIN
+        mstrSQL = mstrSQL & " ,MEN_STATE = '" & Replace(mudtM(intLine).strMEN_STATE, "'", "''") & "'"
+        mstrSQL = mstrSQL & " ,MEN_STATE_CD  = " & mudtM(intLine).intMEN_STATE_CD
         If mbln売変フラグ = True Then
-            mstrSQL = mstrSQL & " ,BAIHENFLAG  = " & mudtM(intCnt).intBAIHENFLAG     '売変フラグ
+            mstrSQL = mstrSQL & " ,BAIHENFLAG  = " & mudtM(intLine).intBAIHENFLAG     '売変フラグ
         End If
         mstrSQL = mstrSQL & " WHERE "
         mstrSQL = mstrSQL & "       KAISYA = " & mintKaisya
@@ -313,7 +310,7 @@ Partial Public Class ClsURTZ
         mstrSQL = mstrSQL & "   AND DENP   = " & mudtKey.intDENP
         ' GYO is both set and matched with the same value, so the line number itself never changes
         ' here.
-        mstrSQL = mstrSQL & "   AND GYO    = " & mudtM(intCnt).intGYO
+        mstrSQL = mstrSQL & "   AND GYO    = " & mudtM(intLine).intGYO
         ' Rows already soft-deleted are left alone. If the line was deleted, the statement updates
         ' no rows rather than reviving it.
         mstrSQL = mstrSQL & "   AND DELDATE= 0 "
